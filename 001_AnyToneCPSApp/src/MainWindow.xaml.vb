@@ -267,7 +267,7 @@ Public Class MainWindow
             }
             updateDialog.ShowDialog()
         ElseIf isManualCheck Then
-            If result.Status = UpdateCheckStatus.NoUpdate Then
+            If result.Status = UpdateCheckStatus.UpToDate Then
                 StatusText.Text = "Die Software ist auf dem neuesten Stand."
                 MessageBox.Show(Me,
                     $"Sie verwenden bereits die neueste Version (v{CurrentAppVersion}).",

@@ -102,7 +102,7 @@ Public NotInheritable Class RadioConnectionService
     End Sub
 
     Private Shared Function ResolveProfile(port As SerialPort, requestedProfile As RadioMemoryProfile) As RadioMemoryProfile
-        If requestedProfile IsNot Nothing AndAlso requestedProfile.Family <> RadioFamily.Unknown Then
+        If requestedProfile IsNot Nothing AndAlso requestedProfile.Family <> RadioFamily.Custom Then
             Return requestedProfile
         End If
 
