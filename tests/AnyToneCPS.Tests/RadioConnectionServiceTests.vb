@@ -9,14 +9,6 @@ Imports Xunit
 
 Public Class RadioConnectionServiceTests
 
-    Private Class ProgressLog
-        Implements IProgress(Of RadioProgressReport)
-        Public ReadOnly Reports As New List(Of RadioProgressReport)()
-        Public Sub Report(value As RadioProgressReport) Implements IProgress(Of RadioProgressReport).Report
-            Reports.Add(value)
-        End Sub
-    End Class
-
     <Fact>
     Public Sub IdentifyRadio_GivesModelFirmwareAndProfile()
         Using radio As New StandInRadio("ID878UV2", "V4.00" & ChrW(0))
@@ -40,7 +32,7 @@ Public Class RadioConnectionServiceTests
     Private Shared Sub WriteAndCheck(selected As RadioMemoryProfile, expected As RadioMemoryProfile, count As Integer, identifyCount As Integer)
         Dim csv = CsvImportTests.Header & vbLf & String.Join(vbLf, Enumerable.Range(1, count).Select(Function(i) $"{2620000 + i},DL{i:D4}XYZ,Name Surname {i:D4},City Of Testing,State Of Testing,Country Testing,Remarks Remarks1,Private Call,None"))
         Dim contacts = ContactCsvImporter.ImportText(csv, "test").Contacts
-        Dim progress As New ProgressLog()
+        Dim progress As New ProgressLog(Of RadioProgressReport)()
 
         Using radio As New StandInRadio("ID578UV" & ChrW(0), "V1.10" & ChrW(0))
             RadioConnectionService.WriteDigitalContacts(radio.PortName, contacts, selected, progress, CancellationToken.None)
