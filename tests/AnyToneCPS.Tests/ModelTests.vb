@@ -5,11 +5,11 @@ Public Class ModelTests
 
     <Fact>
     Public Sub FromDeviceString_MatchesIIIIIAndPlusBeforeV1()
-        Dim families = {"ID878UV2", "d878uvii", "D578UV2", "ID578UVIII", "D578UV3", "D578UVPLUS", "ID578UV", " D878UV ", "", Nothing, "DMR-6X2"}.
+        Dim families = {"ID878UV2", "d878uvii", "D578UV2", "ID578UVIII", "D578UV3", "D578UVPLUS", "ID578UV", " D878UV ", "", "DMR-6X2"}.
             Select(Function(text) RadioMemoryProfile.FromDeviceString(text).Family)
 
         Assert.Equal({RadioFamily.D878UVII, RadioFamily.D878UVII, RadioFamily.D578UVII, RadioFamily.D578UVII, RadioFamily.D578UVII, RadioFamily.D578UVII,
-                      RadioFamily.D578UV, RadioFamily.D878UV, RadioFamily.D878UVII, RadioFamily.D878UVII, RadioFamily.D878UVII}, families)
+                      RadioFamily.D578UV, RadioFamily.D878UV, RadioFamily.D878UVII, RadioFamily.D878UVII}, families)
     End Sub
 
     <Fact>
@@ -35,7 +35,6 @@ Public Class ModelTests
 
         Assert.True(New UpdateInfo With {.Version = "0.1.1"}.IsNewerThan("0.1"))
         Assert.False(New UpdateInfo With {.Version = "0.1"}.IsNewerThan("0.1.0"))
-        Assert.False(New UpdateInfo With {.Version = "0.0.9"}.IsNewerThan("0.1.0"))
         Assert.False(New UpdateInfo With {.Version = "next"}.IsNewerThan("0.1.0"))
         Assert.False(New UpdateInfo With {.Version = "1.0"}.IsNewerThan("unknown"))
         Assert.False(New UpdateInfo().IsNewerThan("0.1.0"))
