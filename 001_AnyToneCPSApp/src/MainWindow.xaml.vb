@@ -478,6 +478,7 @@ Public Class MainWindow
         DownloadCsvButton.IsEnabled = False
         OpenCsvButton.IsEnabled = False
         ClearButton.IsEnabled = False
+        WriteContactsButton.IsEnabled = False
         StatusText.Text = "Lade CSV-Datei direkt von funknetz.example herunter …"
 
         Try
@@ -517,6 +518,7 @@ Public Class MainWindow
             DownloadCsvButton.IsEnabled = True
             OpenCsvButton.IsEnabled = True
             ClearButton.IsEnabled = True
+            WriteContactsButton.IsEnabled = True
         End Try
     End Sub
 

@@ -111,7 +111,8 @@ Public NotInheritable Class RadioConnectionService
             If identified IsNot Nothing AndAlso identified.Profile IsNot Nothing Then
                 Return identified.Profile
             End If
-        Catch
+        Catch ex As Exception
+            Throw New InvalidOperationException("Das Funkgerät konnte nicht erkannt werden. Wähle das Profil bitte von Hand: " & ex.Message, ex)
         End Try
 
         Return RadioMemoryProfile.D878UVII

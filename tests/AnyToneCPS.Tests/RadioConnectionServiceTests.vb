@@ -27,6 +27,13 @@ Public Class RadioConnectionServiceTests
         ' contacts (98 bytes each) to fill more than one data block.
         WriteAndCheck(RadioMemoryProfile.AutoDetect, RadioMemoryProfile.D578UV, 3, 1)
         WriteAndCheck(RadioMemoryProfile.D878UVII, RadioMemoryProfile.D878UVII, 1050, 0)
+
+        ' A radio that gives no model data stops an AutoDetect write before anything is written.
+        Dim contacts = ContactCsvImporter.ImportText(CsvImportTests.Header & vbLf & "2620001,DL0001XYZ,Name,City,State,Country,,Private Call,None", "test").Contacts
+        Using radio As New StandInRadio("", "")
+            Assert.Throws(Of InvalidOperationException)(Sub() RadioConnectionService.WriteDigitalContacts(radio.PortName, contacts, RadioMemoryProfile.AutoDetect, Nothing, CancellationToken.None))
+            Assert.Throws(Of KeyNotFoundException)(Function() radio.Read(RadioMemoryProfile.D878UVII.MetaAddress, 16))
+        End Using
     End Sub
 
     Private Shared Sub WriteAndCheck(selected As RadioMemoryProfile, expected As RadioMemoryProfile, count As Integer, identifyCount As Integer)
