@@ -46,7 +46,7 @@ Partial Public Class UpdateDialog
             Return
         End If
 
-        ' 2. Disable buttons and show progress bar
+        ' Disable buttons and show progress bar
         UpdateButton.IsEnabled = False
         LaterButton.IsEnabled = False
         DownloadProgressBar.Visibility = Visibility.Visible
@@ -54,7 +54,7 @@ Partial Public Class UpdateDialog
         DownloadStatusText.Visibility = Visibility.Visible
         DownloadStatusText.Text = "Lade Setup-Installationsdatei herunter … 0%"
 
-        ' 3. Determine temporary file destination
+        ' Determine temporary file destination
         Dim tempDir As String = Path.Combine(Path.GetTempPath(), "AnyToneContactManager_Update")
         Try
             Directory.CreateDirectory(tempDir)
@@ -73,7 +73,7 @@ Partial Public Class UpdateDialog
 
         Dim targetPath As String = Path.Combine(tempDir, fileName)
 
-        ' 4. Setup cancellation token and progress
+        ' Setup cancellation token and progress
         _cts = New CancellationTokenSource()
         Dim progress As New Progress(Of Double)(Sub(percent)
                                                     DownloadProgressBar.Value = percent
