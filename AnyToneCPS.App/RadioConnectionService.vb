@@ -41,7 +41,7 @@ Public NotInheritable Class RadioConnectionService
         Dim modelCode As String = String.Empty
         Dim variantCode As String = String.Empty
         If idResponse.Length >= 8 Then
-            modelCode = Encoding.ASCII.GetString(idResponse, 0, Math.Min(8, idResponse.Length)).Trim(ControlChars.NullChar, ControlChars.Cr, ControlChars.Lf, " "c, ControlChars.Tab)
+            modelCode = Encoding.ASCII.GetString(idResponse, 0, 8).Trim(ControlChars.NullChar, ControlChars.Cr, ControlChars.Lf, " "c, ControlChars.Tab)
         End If
         If idResponse.Length >= 13 Then
             variantCode = Encoding.ASCII.GetString(idResponse, 8, Math.Min(idResponse.Length - 8, 6)).Trim(ControlChars.NullChar, ControlChars.Cr, ControlChars.Lf, " "c, ControlChars.Tab)
@@ -141,7 +141,7 @@ Public NotInheritable Class RadioConnectionService
             blocksWritten += 1
 
             If progress IsNot Nothing AndAlso (blocksWritten Mod 25 = 0 OrElse blockIndex = totalBlocks - 1) Then
-                Dim percent = 5 + (blocksWritten / CDbl(totalWorkBlocks) * 95)
+                Dim percent = 5 + (blocksWritten / totalWorkBlocks * 95)
                 progress.Report(New RadioProgressReport With {
                     .Stage = stageName,
                     .Current = blocksWritten,
@@ -162,7 +162,7 @@ Public NotInheritable Class RadioConnectionService
         '   Byte[22]    = Checksumme (Summe Byte[1..5] + Byte[6..21], akzumulierend byteweise)
         '   Byte[23]    = 0x06 (ACK)
         Dim segment As Byte() = New Byte(23) {}
-        segment(0) = &H57S
+        segment(0) = &H57
         segment(1) = CByte((address >> 24) And &HFFUI)
         segment(2) = CByte((address >> 16) And &HFFUI)
         segment(3) = CByte((address >> 8) And &HFFUI)
@@ -171,27 +171,25 @@ Public NotInheritable Class RadioConnectionService
 
         ' Akkumulierte Checksumme: jeder Byte-Summand wird zur laufenden Summe addiert und danach
         ' auf 8 Bit getrimmt. Das Ergebnis ist das LSB der vollen Summe.
-        Dim cs As Integer = 0
+        Dim checksum As Integer = 0
         ' Adress- und Längenbytes akkumulieren
         For i = 1 To 5
-            cs = (cs + segment(i)) And &HFF
+            checksum = (checksum + segment(i)) And &HFF
         Next
         ' Nutzdaten akkumulieren
-        Dim idx = 0
-        While idx <= 15
+        For idx = 0 To 15
             Dim b As Byte = data(offset + idx)
             segment(6 + idx) = b
-            cs = (cs + b) And &HFF
-            idx += 1
-        End While
-        segment(22) = CByte(cs)
-        segment(23) = &H6S
+            checksum = (checksum + b) And &HFF
+        Next
+        segment(22) = CByte(checksum)
+        segment(23) = Ack
 
         port.Write(segment, 0, segment.Length)
 
         Dim ackBuffer As Byte() = ReadExact(port, 1, 5000)
         If ackBuffer(0) <> Ack Then
-            Throw New InvalidOperationException($"Schreibfehler an Adresse 0x{address:X8}: Das Funkgerät hat nicht mit ACK geantwortet (0x{CInt(ackBuffer(0)):X2}).")
+            Throw New InvalidOperationException($"Schreibfehler an Adresse 0x{address:X8}: Das Funkgerät hat nicht mit ACK geantwortet (0x{ackBuffer(0):X2}).")
         End If
     End Sub
 
@@ -288,7 +286,7 @@ Public NotInheritable Class RadioConnectionService
             While offset < count
                 Dim bytesRead = port.Read(buffer, offset, count - offset)
                 If bytesRead <= 0 Then
-                    Throw New TimeoutException($"Zeitüberschreitung: {count} Bytes angefordert, " & $"{offset} Bytes empfangen.")
+                    Throw New TimeoutException($"Zeitüberschreitung: {count} Bytes angefordert, {offset} Bytes empfangen.")
                 End If
                 offset += bytesRead
             End While
