@@ -239,7 +239,7 @@ Public Class MainWindow
 
     Private Async Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs)
         ' Nur im Hintergrund prüfen – keine Hinweise spammen
-        Await System.Threading.Tasks.Task.Delay(2000)
+        Await Task.Delay(2000)
         ' The startup check waits two seconds after Loaded so the window is shown first. It
         ' passes False, so only an available update opens a dialog.
         Await CheckForUpdatesAsync(False)
@@ -253,7 +253,7 @@ Public Class MainWindow
     ''' A failure or "already current" is reported only for a manual check. The automatic check
     ''' stays silent unless an update exists.
     ''' </summary>
-    Private Async Function CheckForUpdatesAsync(isManualCheck As Boolean) As System.Threading.Tasks.Task
+    Private Async Function CheckForUpdatesAsync(isManualCheck As Boolean) As Task
         If isManualCheck Then
             StatusText.Text = "Prüfe auf neue Software-Versionen …"
         End If
@@ -333,7 +333,7 @@ Public Class MainWindow
         Try
             ' Serial detection runs on the thread pool so the window stays responsive while
             ' the port is probed.
-            Dim info = Await System.Threading.Tasks.Task.Run(Function() RadioConnectionService.IdentifyRadio(portName))
+            Dim info = Await Task.Run(Function() RadioConnectionService.IdentifyRadio(portName))
             RadioInfoText.Text = info.DisplayName
             StatusText.Text = $"Funkgerät an {portName} erkannt: {info.DisplayName}"
 
@@ -436,7 +436,7 @@ Public Class MainWindow
             ' contact, not only the rows left visible by the search filter.
             Dim contactsToWrite = _contacts.ToList()
 
-            Await System.Threading.Tasks.Task.Run(
+            Await Task.Run(
                 Sub()
                     RadioConnectionService.WriteDigitalContacts(
                         portName,
