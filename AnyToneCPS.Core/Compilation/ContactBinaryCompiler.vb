@@ -92,12 +92,12 @@ Namespace Compilation
                 ' The low bit marks group calls, so a private and a group contact with one ID get
                 ' distinct keys, private first. Example: group ID 2621234 gives 0x02621234 << 1 |
                 ' 1 = 0x04C42469.
-                Dim alphaValue As UInteger = (ridBcdInt32 << 1) Or CUInt(If(callTypeByte = &H1, 1, 0))
+                Dim orderKey As UInteger = (ridBcdInt32 << 1) Or CUInt(If(callTypeByte = &H1, 1, 0))
 
                 ' BitConverter writes in the platform's byte order.
                 Dim entry As New OrderEntry() With {
-                    .OrderRidInt = alphaValue,
-                    .OrderRidBytes = BitConverter.GetBytes(alphaValue),
+                    .OrderRidInt = orderKey,
+                    .OrderRidBytes = BitConverter.GetBytes(orderKey),
                     .OffsetBytes = BitConverter.GetBytes(offsetValue)
                 }
                 orderEntries.Add(entry)
