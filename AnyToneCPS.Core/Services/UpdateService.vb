@@ -108,7 +108,7 @@ Namespace Services
                             totalRead += read
 
                             If totalBytes.HasValue AndAlso totalBytes.Value > 0 AndAlso progress IsNot Nothing Then
-                                Dim percent = CDbl(totalRead) / CDbl(totalBytes.Value) * 100.0
+                                Dim percent = totalRead / totalBytes.Value * 100.0
                                 progress.Report(Math.Min(100.0, percent))
                             End If
                         Loop
